@@ -201,6 +201,7 @@ Partial Class frmMain
         '
         'grpRequest
         '
+        Me.grpRequest.Controls.Add(Me.btnStop)
         Me.grpRequest.Controls.Add(Me.grpConfiguration)
         Me.grpRequest.Location = New System.Drawing.Point(12, 37)
         Me.grpRequest.Name = "grpRequest"
@@ -211,7 +212,6 @@ Partial Class frmMain
         '
         'grpConfiguration
         '
-        Me.grpConfiguration.Controls.Add(Me.btnStop)
         Me.grpConfiguration.Controls.Add(Me.dgvData)
         Me.grpConfiguration.Controls.Add(Me.btnStart)
         Me.grpConfiguration.Controls.Add(Me.Label6)
@@ -234,7 +234,7 @@ Partial Class frmMain
         '
         Me.btnStop.Cursor = System.Windows.Forms.Cursors.Default
         Me.btnStop.Image = My.Resources.Resources.cancel
-        Me.btnStop.Location = New System.Drawing.Point(342, 43)
+        Me.btnStop.Location = New System.Drawing.Point(350, 61)
         Me.btnStop.Name = "btnStop"
         Me.btnStop.Size = New System.Drawing.Size(74, 25)
         Me.btnStop.TabIndex = 35

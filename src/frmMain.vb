@@ -11,6 +11,7 @@ Public Class frmMain
     Private strExe As String
     Private strPath As String
     Private swt As New Diagnostics.Stopwatch
+    Private wc As WebClient
 
     Private Sub frmMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         strExe = Path.GetFileNameWithoutExtension(Application.ExecutablePath)
@@ -224,8 +225,6 @@ Public Class frmMain
     '非同期処理
     Private Sub HttpRequestAsync(ByVal strUrl As String, ByVal strHttpMethod As String, ByVal strHttpPostData As String)
         Try
-            Dim wc As WebClient
-
             Dim strName As String
             Dim strValue As String
 
@@ -496,7 +495,7 @@ Public Class frmMain
         frmAbout.ShowDialog()
     End Sub
 
-    Private Sub btnStop_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub btnStop_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnStop.MouseHover
         Cursor.Current = Cursors.Default
     End Sub
 
@@ -573,6 +572,7 @@ Public Class frmMain
     Private Sub StopToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles StopToolStripMenuItem.Click
         '設定されたリクエストを強制終了
         blnProcess = False
+        wc.CancelAsync()
     End Sub
 
     Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStart.Click
