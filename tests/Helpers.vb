@@ -98,28 +98,25 @@ Friend Class Peer
     Public ReadOnly Received As New ConcurrentQueue(Of Request)
     Public ReadOnly Released As New ManualResetEvent(False)
 
+    Private ReadOnly answer As Action(Of HttpListenerContext)
+
     Sub New(answer As Action(Of HttpListenerContext))
+        Me.answer = answer
         Url = "http://127.0.0.1:" & FreePort() & "/"
         listener.Prefixes.Add(Url)
         listener.Start()
-        Dim loopThread As New Thread(Sub()
-                                         Do While listener.IsListening
-                                             Try
-                                                 Dim ctx = listener.GetContext()
-                                                 Dim body = New IO.StreamReader(ctx.Request.InputStream, Encoding.ASCII).ReadToEnd()
-                                                 Received.Enqueue(New Request With {.Method = ctx.Request.HttpMethod, .Headers = ctx.Request.Headers, .Body = body})
-                                                 ThreadPool.QueueUserWorkItem(Sub()
-                                                                                  Try
-                                                                                      answer(ctx)
-                                                                                  Catch
-                                                                                  End Try
-                                                                              End Sub)
-                                             Catch
-                                             End Try
-                                         Loop
-                                     End Sub)
-        loopThread.IsBackground = True
-        loopThread.Start()
+        listener.BeginGetContext(AddressOf Accept, Nothing)
+    End Sub
+
+    Private Sub Accept(ar As IAsyncResult)
+        Try
+            Dim ctx = listener.EndGetContext(ar)
+            listener.BeginGetContext(AddressOf Accept, Nothing)
+            Dim body = New IO.StreamReader(ctx.Request.InputStream, Encoding.ASCII).ReadToEnd()
+            Received.Enqueue(New Request With {.Method = ctx.Request.HttpMethod, .Headers = ctx.Request.Headers, .Body = body})
+            answer(ctx)
+        Catch
+        End Try
     End Sub
 
     Shared Function FreePort() As Integer
