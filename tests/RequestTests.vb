@@ -6,6 +6,7 @@ Public Class RequestTests
     <Fact>
     Public Sub StartOpensTheMainWindowWithMethodsAndHeaders()
         UI.Run(Sub()
+                   RESTRun.My.MySettings.Default.Reload()
                    Dim seen As RESTRun.frmMain = Nothing
                    Dim sw = Stopwatch.StartNew()
                    Dim tm As New Timer With {.Interval = 100}
