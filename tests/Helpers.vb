@@ -1,4 +1,4 @@
-' Test helpers: a UI thread for each test, a local HTTP peer on 127.0.0.1, and a pump that
+' Test helpers: one UI thread for the tests' windows, a local HTTP peer on 127.0.0.1, and a pump that
 ' closes the message boxes and dialogs a step opens and keeps their text.
 Imports System.Collections.Concurrent
 Imports System.Threading
