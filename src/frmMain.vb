@@ -271,6 +271,10 @@ Public Class frmMain
                     Dim userState As String = CStr(Now.Ticks)
                     AddHandler wc.DownloadDataCompleted, AddressOf wc_DownloadDataCompleted
                     wc.DownloadDataAsync(New Uri(strUrl), userState)
+                Else
+                    ' No other method starts a request or its completion event. The general Catch
+                    ' shows the message and gives the screen back.
+                    Throw New NotSupportedException()
                 End If
 
             Catch ex As WebException

@@ -167,6 +167,12 @@ Public Class RequestTests
                        texts = UI.Dialogs(Sub() f.btnStart.PerformClick(), Function() f.btnStart.Enabled)
                        Assert.Contains(unreachableMessage, texts.Single())
                        If mode = "ASYNC" Then Assert.Contains(" Not Completed! (Elapsed Time is ", f.tsStatusMessage.Text)
+                       ' A method that the request paths do not send, as a methods file may list: a message,
+                       ' and the screen comes back.
+                       f.cmbMethod.SelectedIndex = f.cmbMethod.Items.Add("PUT")
+                       f.txtUrl.Text = peer.Url
+                       Assert.Single(UI.Dialogs(Sub() f.btnStart.PerformClick(), Function() f.btnStart.Enabled))
+                       Assert.True(f.grpConfiguration.Enabled)
                    End Sub)
         End Using
     End Sub
