@@ -76,7 +76,7 @@ Public Class frmMain
     End Function
 
     Private Function BuildPostData() As String
-        Dim utf8 = Encoding.GetEncoding("Shift_JIS")
+        Dim sjis = Encoding.GetEncoding("Shift_JIS")
         Dim encstr As String
         Dim strPostData As String = ""
 
@@ -85,8 +85,8 @@ Public Class frmMain
         For i As Integer = 0 To dgvData.RowCount() - 2
             ' Names and values are URL-encoded as Shift_JIS, so a space becomes "+". A row with
             ' name "a" and value "x y" yields "a=x+y&".
-            encstr = HttpUtility.UrlEncode(CStr(dgvData.Item(0, i).Value), utf8)
-            encstr += "=" & HttpUtility.UrlEncode(CStr(dgvData.Item(1, i).Value), utf8) & "&"
+            encstr = HttpUtility.UrlEncode(CStr(dgvData.Item(0, i).Value), sjis)
+            encstr += "=" & HttpUtility.UrlEncode(CStr(dgvData.Item(1, i).Value), sjis) & "&"
             strPostData = strPostData & encstr
         Next
 
@@ -110,8 +110,8 @@ Public Class frmMain
                 Dim strValue As String
 
                 wc = New WebClient()
-                Dim utf8 As Encoding = Encoding.GetEncoding("Shift_JIS")
-                wc.Encoding = utf8
+                Dim sjis As Encoding = Encoding.GetEncoding("Shift_JIS")
+                wc.Encoding = sjis
 
                 '選択されたHeaders
                 If lstHeaders.SelectedItems.Count() - 1 >= 0 Then
@@ -153,7 +153,7 @@ Public Class frmMain
                 ' Only POST and GET send a request. For any other method, recv stays Nothing and
                 ' decoding it throws into the general Catch.
                 If strHttpMethod = "POST" Then
-                    recv = wc.UploadData(New Uri(strUrl), utf8.GetBytes(strHttpPostData))
+                    recv = wc.UploadData(New Uri(strUrl), sjis.GetBytes(strHttpPostData))
                 ElseIf strHttpMethod = "GET" Then
                     recv = wc.DownloadData(New Uri(strUrl))
                 End If
@@ -230,8 +230,8 @@ Public Class frmMain
 
             Try
                 wc = New WebClient()
-                Dim utf8 As Encoding = Encoding.GetEncoding("Shift_JIS")
-                wc.Encoding = utf8
+                Dim sjis As Encoding = Encoding.GetEncoding("Shift_JIS")
+                wc.Encoding = sjis
 
                 '選択されたHeaders
                 If lstHeaders.SelectedItems.Count() - 1 >= 0 Then
@@ -266,7 +266,7 @@ Public Class frmMain
                     ' starts. Started from the UI thread, the handlers can update controls
                     ' directly.
                     AddHandler wc.UploadDataCompleted, AddressOf wc_UploadDataCompleted
-                    wc.UploadDataAsync(New Uri(strUrl), strHttpMethod, utf8.GetBytes(strHttpPostData), userState)
+                    wc.UploadDataAsync(New Uri(strUrl), strHttpMethod, sjis.GetBytes(strHttpPostData), userState)
                 ElseIf strHttpMethod = "GET" Then
                     Dim userState As String = CStr(Now.Ticks)
                     AddHandler wc.DownloadDataCompleted, AddressOf wc_DownloadDataCompleted
