@@ -28,7 +28,7 @@ Partial Class frmMain
         Me.tsStatusMessage = New System.Windows.Forms.ToolStripStatusLabel
         Me.grpReponse = New System.Windows.Forms.GroupBox
         Me.tspReponse = New System.Windows.Forms.ToolStrip
-        Me.tspButton2 = New System.Windows.Forms.ToolStripButton
+        Me.tspBrowser = New System.Windows.Forms.ToolStripButton
         Me.txtResponse = New System.Windows.Forms.TextBox
         Me.mnuMain = New System.Windows.Forms.MenuStrip
         Me.FileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
@@ -106,7 +106,7 @@ Partial Class frmMain
         '
         'tspReponse
         '
-        Me.tspReponse.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tspButton2})
+        Me.tspReponse.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.tspBrowser})
         Me.tspReponse.Location = New System.Drawing.Point(3, 15)
         Me.tspReponse.Name = "tspReponse"
         Me.tspReponse.RenderMode = System.Windows.Forms.ToolStripRenderMode.System
@@ -114,13 +114,13 @@ Partial Class frmMain
         Me.tspReponse.TabIndex = 9
         Me.tspReponse.Text = "ToolStrip1"
         '
-        'tspButton2
+        'tspBrowser
         '
-        Me.tspButton2.Image = My.Resources.Resources.internet
-        Me.tspButton2.ImageTransparentColor = System.Drawing.Color.Magenta
-        Me.tspButton2.Name = "tspButton2"
-        Me.tspButton2.Size = New System.Drawing.Size(85, 22)
-        Me.tspButton2.Text = "ブラウザ表示"
+        Me.tspBrowser.Image = My.Resources.Resources.internet
+        Me.tspBrowser.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.tspBrowser.Name = "tspBrowser"
+        Me.tspBrowser.Size = New System.Drawing.Size(85, 22)
+        Me.tspBrowser.Text = "ブラウザ表示"
         '
         'txtResponse
         '
@@ -411,7 +411,7 @@ Partial Class frmMain
     Friend WithEvents ExitToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents HelpVersionToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents tspReponse As System.Windows.Forms.ToolStrip
-    Friend WithEvents tspButton2 As System.Windows.Forms.ToolStripButton
+    Friend WithEvents tspBrowser As System.Windows.Forms.ToolStripButton
     Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
     Friend WithEvents StartToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents StopToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem

@@ -503,7 +503,7 @@ Public Class frmMain
         Cursor.Current = Cursors.Default
     End Sub
 
-    Private Sub tspButton2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tspButton2.Click
+    Private Sub tspBrowser_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tspBrowser.Click
         frmBrowser.ShowDialog()
     End Sub
 
