@@ -592,7 +592,7 @@ Public Class frmMain
         blnModified = True
     End Sub
 
-    Private Sub cmbMethod_SelectedIndexChanged_1(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbMethod.SelectedIndexChanged
+    Private Sub cmbMethod_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbMethod.SelectedIndexChanged
         blnModified = True
         ' The post data grid is shown only for POST. Rows entered earlier are kept while it is
         ' hidden.
