@@ -1,4 +1,4 @@
-' Jobs 11 and 12: the help topics and the version dialog of the Help menu.
+' The help topics and the version dialog of the Help menu.
 Public Class MenuTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' Jobs 1 to 9 of the main window, driven through its controls against a local peer.
+' The main window's requests, driven through its controls against a local peer.
 Public Class RequestTests
 
     Private Shared ReadOnly Sjis As Encoding = Encoding.GetEncoding("Shift_JIS")
